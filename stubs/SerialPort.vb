@@ -102,6 +102,8 @@ Namespace Global.System.IO.Ports
                         RaiseEvent DataReceived(Me, Nothing)
                     End If
                 Loop
+            Catch ex As IOException
+                ' The device went away: nothing more will arrive on this opening.
             Finally
                 Source.Dispose()
             End Try
