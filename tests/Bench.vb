@@ -73,6 +73,7 @@ Public Class Bench
     ' Captions of the dialogs answered, in order.
     Public ReadOnly Dialogs As New List(Of String)
     Private ReadOnly Sensor As Process
+    Private Answerer As Windows.Forms.Timer
     Private ReadOnly SensorLines As New List(Of String)
 
     Public Sub New(Optional ByVal Baud As String = "19200", Optional ByVal LastHexFilePath As String = Nothing, Optional ByVal StartForm As Boolean = True)
@@ -133,7 +134,7 @@ Public Class Bench
     ''' Fill, when given, is typed into its first box, then the button named is clicked.
     ''' </summary>
     Public Sub AnswerNextDialog(ByVal ButtonText As String, Optional ByVal Fill As String = Nothing)
-        Dim Answerer As New Windows.Forms.Timer With {.Interval = 100}
+        Answerer = New Windows.Forms.Timer With {.Interval = 100}
         AddHandler Answerer.Tick, Sub()
                                       Dim Dialog As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) TypeOf f IsNot frmMain AndAlso f.Visible)
                                       If Dialog Is Nothing Then Exit Sub
@@ -163,6 +164,8 @@ Public Class Bench
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' A dialog that never came is not answered in the next test.
+        Answerer?.Dispose()
         If Form IsNot Nothing Then
             Form.ClosePort()
             Form.Dispose()

@@ -135,6 +135,7 @@ Public Class JobTests
                              ' What is on disk before this run, so only the save at exit can change it.
                              My.Settings.Save()
                              Dim Main As frmMain = Nothing
+                             Dim ClosedByExit As Boolean
                              Dim User As New Windows.Forms.Timer With {.Interval = 100}
                              AddHandler User.Tick, Sub()
                                                        Main = Application.OpenForms.OfType(Of frmMain).FirstOrDefault()
@@ -142,11 +143,14 @@ Public Class JobTests
                                                        User.Dispose()
                                                        Main.cbbBaudRates.SelectedItem = "115200"
                                                        Main.btnExit.PerformClick()
+                                                       ClosedByExit = Main.IsDisposed
+                                                       ' Ends the run even when Exit did not.
+                                                       If Not ClosedByExit Then Main.Close()
                                                    End Sub
                              User.Start()
                              ' The program's own start, through the application framework.
                              My.MyApplication.Main(New String() {})
-                             Assert.True(Main.IsDisposed)
+                             Assert.True(ClosedByExit)
                              ' The program's process would end here, and its port with it.
                              Main.ClosePort()
                              My.Settings.Reload()
