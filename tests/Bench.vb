@@ -120,8 +120,8 @@ Public Class Bench
         Return SensorOutput().SkipWhile(Function(l) l <> "Programmed data:").Skip(1).ToList()
     End Function
 
-    Public Function WaitForMessage(ByVal Text As String, Optional ByVal Seconds As Double = 10) As Boolean
-        Return WaitFor(Function() Messages(Form).Contains(Text), Seconds)
+    Public Function WaitForMessage(ByVal Text As String) As Boolean
+        Return WaitFor(Function() Messages(Form).Contains(Text))
     End Function
 
     Public Sub EnterBootloader()
