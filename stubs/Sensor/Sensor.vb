@@ -4,14 +4,14 @@
 ' its far end at the path given (default /dev/ttyUSB0) and answers the protocol as frmMain
 ' speaks it, every answer computed from what it received. It prints each command it takes
 ' and its answer, and after the end-of-file record the programmed data by address.
-' Usage: mono Sensor.exe [path] [--id N]
+' Usage: mono Sensor.exe [path] [--id N] [--version N]
 ' --------------------------------------------------------------------------------
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports System.Text
 
 Module Sensor
-    Private Const BootloaderVersion As Byte = 1
+    Private BootloaderVersion As Byte = 1
     ' The values frmMain's BaudToBrgVal gives for 9600 to 115200 baud.
     Private ReadOnly BrgValues() As Byte = {&H81, &H56, &H40, &H2A, &H20, &H15, &HA}
 
@@ -40,6 +40,9 @@ Module Sensor
             If Args(i) = "--id" Then
                 i += 1
                 Id = CByte(Args(i))
+            ElseIf Args(i) = "--version" Then
+                i += 1
+                BootloaderVersion = CByte(Args(i))
             Else
                 LinkPath = Args(i)
             End If
