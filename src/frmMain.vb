@@ -309,8 +309,13 @@ Public Class frmMain
     Private Sub SendStatusRequest()
         Dim BytesForSensor(4) As Byte
         BytesForSensor(0) = &HAA                        ' Indicates that this message will include the junction address; 
-        ' txtIDTag must hold a whole number from 0 to 255, or CByte throws.
-        BytesForSensor(1) = CByte(txtIDTag.Text)        ' Sensor Junction Number (0-255)
+        ' CByte throws unless txtIDTag holds a whole number from 0 to 255; then nothing is sent.
+        Try
+            BytesForSensor(1) = CByte(txtIDTag.Text)    ' Sensor Junction Number (0-255)
+        Catch ex As Exception
+            Message("ID Tag must be a whole number from 0 to 255.")
+            Exit Sub
+        End Try
         BytesForSensor(2) = 3                           ' Command
         BytesForSensor(3) = 0                           ' Status flag byte
         BytesForSensor(4) = 0                           ' Checksum
@@ -399,8 +404,12 @@ Public Class frmMain
         ' array.
         ReDim ArrayToSend(0)
         InitArrayToSend = True
-        ' LineNumber comes straight from the sensor's request and must lie between 0 and the last
-        ' index of HexFile.
+        ' LineNumber comes straight from the sensor's request. A line past the end of HexFile, as
+        ' a file without the end-of-file record brings, is reported and not sent.
+        If LineNumber > HexFile.GetUpperBound(0) Then
+            Message("Line Number " & LineNumber.ToString & " is past the end of the file.")
+            Exit Sub
+        End If
         S = HexFile(LineNumber)
         For n = 1 To Len(S)
             ch = Mid(S, n, 1)
@@ -758,7 +767,12 @@ NextTry:
         OpenPort(19200)     ' start from a known baud rate
         Dim BytesForSensor(4) As Byte
         BytesForSensor(0) = &HAA                            ' Indicated that this message will include the junction address; organization of messages
-        BytesForSensor(1) = CByte(txtIDTag.Text)            ' Sensor Junction Number
+        Try
+            BytesForSensor(1) = CByte(txtIDTag.Text)        ' Sensor Junction Number
+        Catch ex As Exception
+            Message("ID Tag must be a whole number from 0 to 255.")
+            Exit Sub
+        End Try
         BytesForSensor(2) = &H87                            ' Command for EnterBootLoader
         BytesForSensor(3) = 0                               ' status msb
         BytesForSensor(4) = 0                               ' status lsb and then the checkbyte will follow in SendSerialBytes
@@ -965,7 +979,7 @@ NextTry:
                     BytesReceivedBack += 1
                     If BytesReceivedBack = 3 Then
                         ResponseExpected1stByte = 0
-                        CheckSum = (ResponseArray(0) + ResponseArray(1)) Mod 256
+                        CheckSum = (CInt(ResponseArray(0)) + ResponseArray(1)) Mod 256
                         ' The reply is &H89, the version and a checksum. For example, version 2
                         ' gives 89 02 8B.
                         If ResponseArray(0) = &H89 And ResponseArray(2) = CheckSum Then

@@ -76,8 +76,8 @@ Public Class Bench
     Private Answerer As Windows.Forms.Timer
     Private ReadOnly SensorLines As New List(Of String)
 
-    Public Sub New(Optional ByVal Baud As String = "19200", Optional ByVal LastHexFilePath As String = Nothing, Optional ByVal StartForm As Boolean = True)
-        Sensor = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sensor.exe") & """ " & PortPath & " --id 1") With {
+    Public Sub New(Optional ByVal Baud As String = "19200", Optional ByVal LastHexFilePath As String = Nothing, Optional ByVal StartForm As Boolean = True, Optional ByVal BootloaderVersion As Integer = 1)
+        Sensor = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sensor.exe") & """ " & PortPath & " --id 1 --version " & BootloaderVersion) With {
             .UseShellExecute = False, .RedirectStandardOutput = True})
         AddHandler Sensor.OutputDataReceived, Sub(s, e)
                                                    SyncLock SensorLines
@@ -100,9 +100,9 @@ Public Class Bench
     ''' <summary>
     ''' Runs a test body on the UI thread against a new bench, and takes the bench down after.
     ''' </summary>
-    Public Shared Sub Run(ByVal Body As Action(Of Bench), Optional ByVal Baud As String = "19200", Optional ByVal LastHexFilePath As String = Nothing)
+    Public Shared Sub Run(ByVal Body As Action(Of Bench), Optional ByVal Baud As String = "19200", Optional ByVal LastHexFilePath As String = Nothing, Optional ByVal BootloaderVersion As Integer = 1)
         UiThread.Run(Sub()
-                         Using B As New Bench(Baud, LastHexFilePath)
+                         Using B As New Bench(Baud, LastHexFilePath, BootloaderVersion:=BootloaderVersion)
                              Body(B)
                          End Using
                      End Sub)

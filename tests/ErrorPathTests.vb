@@ -23,9 +23,14 @@ Public Class ErrorPathTests
                       B.Form.txtHexFilePath.Text = Truncated
                       B.AnswerNextDialog("No")
                       B.Form.btnOrigProg.PerformClick()
-                      File.Delete(Truncated)
                       Assert.Equal({"Suspicious File"}, B.Dialogs)
                       Assert.DoesNotContain("'Start Bootloading' command sent to the sensor.", Messages(B.Form))
+                      ' Taken anyway, the sensor asks on past the last line.
+                      B.EnterBootloader()
+                      B.AnswerNextDialog("Yes")
+                      B.Form.btnOrigProg.PerformClick()
+                      File.Delete(Truncated)
+                      Assert.True(B.WaitForMessage("Line Number 3 is past the end of the file."))
                   End Sub)
     End Sub
 

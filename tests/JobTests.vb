@@ -58,6 +58,9 @@ Public Class JobTests
     <Fact>
     Public Sub StatusRequestAtTheIdTagFindsTheApplicationCode()
         Bench.Run(Sub(B)
+                      B.Form.txtIDTag.Text = "x"
+                      B.Form.btnStatusRequest.PerformClick()
+                      Assert.Contains("ID Tag must be a whole number from 0 to 255.", Messages(B.Form))
                       B.Form.txtIDTag.Text = "1"
                       B.Form.btnStatusRequest.PerformClick()
                       Assert.True(B.WaitForMessage("Sensor's Application code is running (Bootloader NOT running)"))
@@ -69,19 +72,24 @@ Public Class JobTests
     <Fact>
     Public Sub EnterBootloaderIsVerifiedAndTheBootloaderRuns()
         Bench.Run(Sub(B)
+                      B.Form.txtIDTag.Text = "300"
+                      B.Form.btnEnterBootloader.PerformClick()
+                      Assert.Contains("ID Tag must be a whole number from 0 to 255.", Messages(B.Form))
+                      B.Form.txtIDTag.Text = "0"
                       B.EnterBootloader()
                       B.Form.btnStatusRequest.PerformClick()
                       Assert.True(B.WaitForMessage("Sensor's Bootloader is running"))
                   End Sub)
     End Sub
 
-    <Fact>
-    Public Sub BootloaderVersionIsShown()
+    ' 200 and the &H89 header sum past 255.
+    <Theory, InlineData(1), InlineData(200)>
+    Public Sub BootloaderVersionIsShown(ByVal Version As Integer)
         Bench.Run(Sub(B)
                       B.EnterBootloader()
                       B.Form.btnBLverRequest.PerformClick()
-                      Assert.True(B.WaitForMessage("Bootloader Version = 1."))
-                  End Sub)
+                      Assert.True(B.WaitForMessage("Bootloader Version = " & Version & "."))
+                  End Sub, BootloaderVersion:=Version)
     End Sub
 
     <Fact>
