@@ -355,7 +355,7 @@ Public Class frmMain
             Next
             Message(NewMessage)
         Catch ex As Exception
-
+            Message("Bytes not sent: " & ex.Message)
         End Try
     End Sub
 
@@ -456,10 +456,11 @@ Public Class frmMain
         WaitMSecs(TimeBetween)
         btn19200Baud_Click(Nothing, Nothing)
         WaitMSecs(TimeBetween)
+        ' Set to 2 right before the status request, so only its reply changes it. With no reply
+        ' within 300 ms, the Enter Bootloader step is taken.
+        BootloaderIsRunning = 2
         btnStatusRequest_Click(Nothing, Nothing)
         WaitMSecs(TimeBetween)
-        ' BootloaderIsRunning is not reset here. If the status request gets no reply within 300
-        ' ms, the value from an earlier reply decides.
         If BootloaderIsRunning <> 1 Then
             btnEnterBootloader_Click(Nothing, Nothing)
             Message("Waiting for Sensor to enter the bootloader")
@@ -804,6 +805,10 @@ NextTry:
             LineCount = LineCount + 1
         Loop
         SR.Close()
+        If LineCount = 0 Then
+            Message(FirmwarePath & " is empty. Aborting programming.")
+            Exit Sub
+        End If
         ' The progress range runs from 0 to the last line index.
         pbBL.Maximum = LineCount - 1
         ' ":00000001FF" is the Intel HEX end-of-file record.
