@@ -306,16 +306,23 @@ Public Class frmMain
         BytesReceivedBack = 0
         ReDim ResponseArray(50)
     End Sub
+    ''' <summary>
+    ''' CByte throws unless txtIDTag holds a whole number from 0 to 255; the caller then sends
+    ''' nothing.
+    ''' </summary>
+    Private Function ReadIdTag(ByRef IdTag As Byte) As Boolean
+        Try
+            IdTag = CByte(txtIDTag.Text)
+            Return True
+        Catch ex As Exception
+            Message("ID Tag must be a whole number from 0 to 255.")
+            Return False
+        End Try
+    End Function
     Private Sub SendStatusRequest()
         Dim BytesForSensor(4) As Byte
         BytesForSensor(0) = &HAA                        ' Indicates that this message will include the junction address; 
-        ' CByte throws unless txtIDTag holds a whole number from 0 to 255; then nothing is sent.
-        Try
-            BytesForSensor(1) = CByte(txtIDTag.Text)    ' Sensor Junction Number (0-255)
-        Catch ex As Exception
-            Message("ID Tag must be a whole number from 0 to 255.")
-            Exit Sub
-        End Try
+        If Not ReadIdTag(BytesForSensor(1)) Then Exit Sub   ' Sensor Junction Number (0-255)
         BytesForSensor(2) = 3                           ' Command
         BytesForSensor(3) = 0                           ' Status flag byte
         BytesForSensor(4) = 0                           ' Checksum
@@ -768,12 +775,7 @@ NextTry:
         OpenPort(19200)     ' start from a known baud rate
         Dim BytesForSensor(4) As Byte
         BytesForSensor(0) = &HAA                            ' Indicated that this message will include the junction address; organization of messages
-        Try
-            BytesForSensor(1) = CByte(txtIDTag.Text)        ' Sensor Junction Number
-        Catch ex As Exception
-            Message("ID Tag must be a whole number from 0 to 255.")
-            Exit Sub
-        End Try
+        If Not ReadIdTag(BytesForSensor(1)) Then Exit Sub   ' Sensor Junction Number
         BytesForSensor(2) = &H87                            ' Command for EnterBootLoader
         BytesForSensor(3) = 0                               ' status msb
         BytesForSensor(4) = 0                               ' status lsb and then the checkbyte will follow in SendSerialBytes
